@@ -11,7 +11,7 @@ namespace GarraNor.CustomControl.Controls
     [TemplatePart(Name = Part_Minute, Type = typeof(SingleTimeInput))]
     [TemplatePart(Name = Part_Second, Type = typeof(SingleTimeInput))]
     [TemplatePart(Name = Part_MilliSecond, Type = typeof(SingleTimeInput))]
-    public class TimeEditer : TextBox
+    public class TimeEditer : TextBoxEx
     {
         #region 依赖属性
         public static readonly DependencyProperty SecondProperty;

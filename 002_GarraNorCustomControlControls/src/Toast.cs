@@ -37,6 +37,7 @@ namespace GarraNor.CustomControl.Controls
             base.OnApplyTemplate();
 
             txtContent = GetTemplateChild("Part_Content") as TextBlock;
+            txtContent.Text = Title;
 
             DoubleAnimation animation = new DoubleAnimation()
             {

@@ -1,0 +1,8 @@
+using System.Windows;
+
+namespace GarraNor.CustomControl.Example
+{
+    public partial class App : Application
+    {
+    }
+}
