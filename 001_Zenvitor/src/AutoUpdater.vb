@@ -275,11 +275,13 @@ Public Class AutoUpdater
                     End If
                 Catch ex As Exception
                     Logger.Instance.[Error](ex)
+                    If m_fileStream IsNot Nothing Then
+                        m_fileStream.Close()
+                    End If
                     If ex.GetType.ToString = "System.Net.WebException" AndAlso DirectCast(ex, WebException).Status = WebExceptionStatus.ProtocolError Then
                         'The requested range was not satisfiable, delete the file and try again
                         Try
                             If m_fileStream IsNot Nothing Then
-                                m_fileStream.Close()
                                 File.Delete(m_UpdateInfo.DownloadedTempFile)
                             End If
                         Catch ex2 As Exception

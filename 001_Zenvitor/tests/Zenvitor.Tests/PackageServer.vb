@@ -18,6 +18,8 @@ Friend Class PackageServer
     Public Property ShortFirst As Boolean
     ''' <summary>Each answer waits 1.5 s after half the package.</summary>
     Public Property PauseAtHalf As Boolean
+    ''' <summary>The first connection is closed unanswered.</summary>
+    Public Property DropFirst As Boolean
     ''' <summary>No request is answered.</summary>
     Public Property Hold As Boolean
 
@@ -51,6 +53,10 @@ Friend Class PackageServer
                 End SyncLock
                 If Hold Then
                     m_held.Add(client)
+                    Continue Do
+                End If
+                If DropFirst AndAlso Ranges.Count = 1 Then
+                    client.Close()
                     Continue Do
                 End If
 

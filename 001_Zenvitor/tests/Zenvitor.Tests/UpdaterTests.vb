@@ -102,6 +102,17 @@ Public Class UpdaterTests
     End Sub
 
     <Fact>
+    Public Sub RetriesARequestThatFailed()
+        Using server As New PackageServer(Installer) With {.DropFirst = True}, updater As New Updater()
+            updater.Fields("DownloadURL") = server.Url
+            updater.Start()
+            Assert.True(updater.WaitForExit())
+            Assert.Equal({"", ""}, server.Ranges)
+            Assert.Matches("^\w+\.exe /SILENT", updater.Record)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub RetriesAPackageWithTheWrongMD5ThenRefusesIt()
         Using server As New PackageServer(Installer), updater As New Updater() With {.Trace = "M:System.Windows.Forms.MessageBox:Show"}
             updater.Fields("DownloadURL") = server.Url
