@@ -194,6 +194,11 @@ Public Class AutoUpdater
                 End If
                 Try
                     m_httpResponse = CType(m_httpRequest.GetResponse, HttpWebResponse)
+                    If m_startPos > 0 AndAlso m_httpResponse.StatusCode <> HttpStatusCode.PartialContent Then
+                        'The server ignored the range and sends the whole file, so write it from the start
+                        m_fileStream.SetLength(0)
+                        m_startPos = 0
+                    End If
                     If m_httpResponse.ContentLength <> m_startPos Then
                         m_totalBytes = m_httpResponse.ContentLength + m_startPos
                         m_stopWatch = New Stopwatch()
@@ -264,6 +269,9 @@ Public Class AutoUpdater
                                 Exit For
                             Catch ex As Exception
                                 Logger.Instance.[Error](ex)
+                                If retry >= MAX_RETRY_COUNT Then
+                                    DisplayErrorMessage(ex.Message)
+                                End If
                             End Try
                         Else
                             Logger.Instance.Warn($"Downloaded file length: {downloadedFileinfo.Length} <> Server response file length: {m_totalBytes}, try again")
@@ -354,10 +362,14 @@ Public Class AutoUpdater
                     Dim proc As Process() = Process.GetProcessesByName(Path.GetFileNameWithoutExtension(appFullPath))
                     If proc.Length > 0 Then
                         For Each p As Process In proc
-                            If p.MainModule.FileName.ToLower = appFullPath.ToLower Then
-                                p.Kill()
-                                Logger.Instance.Warn($"Killed process: {p.MainModule.FileName}")
-                            End If
+                            Try
+                                If p.MainModule.FileName.ToLower = appFullPath.ToLower Then
+                                    p.Kill()
+                                    Logger.Instance.Warn($"Killed process: {p.MainModule.FileName}")
+                                End If
+                            Catch ex As Exception
+                                Logger.Instance.[Error](ex)
+                            End Try
                         Next
                     End If
                 Next

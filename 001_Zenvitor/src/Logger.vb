@@ -43,10 +43,10 @@ Public Class Logger
                 End If
                 ' The file is opened and closed for each entry, and created if it is missing.
                 ' Earlier lines are therefore already on disk even if the process dies.
-                Dim sw As StreamWriter = File.AppendText(LogFile)
-                sw.Write(content)
-                sw.Flush()
-                sw.Close()
+                Using sw As StreamWriter = File.AppendText(LogFile)
+                    sw.Write(content)
+                    sw.Flush()
+                End Using
             Catch ex As Exception
 
             End Try

@@ -46,7 +46,7 @@ Friend Class Utils
     ''' </summary>
     Public Shared Function GetMD5HashFromFile(ByVal fileName As String) As String
         Try
-            Dim file As System.IO.FileStream = New System.IO.FileStream(fileName, System.IO.FileMode.Open)
+            Dim file As System.IO.FileStream = New System.IO.FileStream(fileName, System.IO.FileMode.Open, System.IO.FileAccess.Read)
             Dim md5Provider As System.Security.Cryptography.MD5CryptoServiceProvider = New System.Security.Cryptography.MD5CryptoServiceProvider()
             Dim retVal As Byte() = md5Provider.ComputeHash(file)
             file.Close()

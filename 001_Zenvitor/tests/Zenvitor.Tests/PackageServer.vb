@@ -5,7 +5,7 @@ Imports System.Threading
 
 ''' <summary>
 ''' Loopback HTTP server of one package. It answers "Range: bytes=N-" with 206 and the rest of the
-''' package, and keeps the Range header of every request ("" when there is none).
+''' package, unless IgnoreRange, and keeps the Range header of every request ("" when there is none).
 ''' </summary>
 Friend Class PackageServer
     Implements IDisposable
@@ -20,6 +20,8 @@ Friend Class PackageServer
     Public Property PauseAtHalf As Boolean
     ''' <summary>The first connection is closed unanswered.</summary>
     Public Property DropFirst As Boolean
+    ''' <summary>Each answer is 200 and the whole package, whatever the Range.</summary>
+    Public Property IgnoreRange As Boolean
     ''' <summary>No request is answered.</summary>
     Public Property Hold As Boolean
 
@@ -60,7 +62,7 @@ Friend Class PackageServer
                     Continue Do
                 End If
 
-                Dim start As Integer = If(range = "", 0, CInt(range.Substring(6).TrimEnd("-"c)))
+                Dim start As Integer = If(range = "" OrElse IgnoreRange, 0, CInt(range.Substring(6).TrimEnd("-"c)))
                 Dim header As String = If(start = 0, "HTTP/1.1 200 OK", $"HTTP/1.1 206 Partial Content{vbCrLf}Content-Range: bytes {start}-{Content.Length - 1}/{Content.Length}")
                 Dim bytes() As Byte = Text.Encoding.ASCII.GetBytes($"{header}{vbCrLf}Content-Length: {Content.Length - start}{vbCrLf}Connection: close{vbCrLf}{vbCrLf}")
                 stream.Write(bytes, 0, bytes.Length)

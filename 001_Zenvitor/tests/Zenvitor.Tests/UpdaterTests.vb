@@ -73,9 +73,11 @@ Public Class UpdaterTests
         End Using
     End Sub
 
-    <Fact>
-    Public Sub ResumesAPartialTempFileByRange()
-        Using server As New PackageServer(Installer), updater As New Updater()
+    <Theory>
+    <InlineData(False)>
+    <InlineData(True)>
+    Public Sub ResumesAPartialTempFileByRange(ByVal ignoreRange As Boolean)
+        Using server As New PackageServer(Installer) With {.IgnoreRange = ignoreRange}, updater As New Updater()
             updater.Fields("DownloadURL") = server.Url
             updater.Fields("MD5") = MD5Of(Installer)
             ' The name that the updater gives the package: the MD5 of URL and version, unpadded hex.
