@@ -25,7 +25,7 @@ namespace GarraNor.CustomControl.Controls
                 toolTip.Measure(new System.Windows.Size(300, 300));
                 // Centres the tooltip under the button, e.g. width 100 and tooltip 60 gives offset
                 // 20.
-                toolTip.HorizontalOffset = (Width - toolTip.DesiredSize.Width) / 2;
+                toolTip.HorizontalOffset = (ActualWidth - toolTip.DesiredSize.Width) / 2;
             }
             base.OnToolTipOpening(e);
         }

@@ -20,6 +20,7 @@ namespace GarraNor.CustomControl.Controls
             // on Loaded.
             ticksGrid = this.GetTemplateChild("ticksGrid") as Grid;
 
+            this.Loaded -= SliderEx_Loaded;
             this.Loaded += SliderEx_Loaded;
             // Keeps the slider out of keyboard focus, so only pointer input changes it.
             this.Focusable = false;
@@ -27,7 +28,9 @@ namespace GarraNor.CustomControl.Controls
 
         private void SliderEx_Loaded(object sender, RoutedEventArgs e)
         {
-            // Dots are placed once, using the width the slider has at load time.
+            // Drops the dots of an earlier load, so a slider loaded again has one dot per tick.
+            ticksGrid?.Children.Clear();
+            // Dots are placed on each load, using the width the slider has at that time.
             foreach (var item in Ticks)
             {
                 var ellipse = new Ellipse();

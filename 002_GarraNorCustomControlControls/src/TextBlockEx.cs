@@ -80,8 +80,8 @@ namespace GarraNor.CustomControl.Controls
                 int idx;
 
                 // Any piece that is entirely an integer counts as an index, whether or not it sat
-                // between signs. An index at or past the count is shown as literal text.
-                if (int.TryParse(item, out idx) && arrFormatReplaces.Length > idx)
+                // between signs. A negative index or one at or past the count is shown as literal text.
+                if (int.TryParse(item, out idx) && idx >= 0 && arrFormatReplaces.Length > idx)
                 {
                     Inlines.Add(new Run(arrFormatReplaces[idx])
                     {

@@ -38,9 +38,9 @@ namespace GarraNor.CustomControl.Controls
         {
             if (NumberOnly)
             {
-                // Only top-row digits, keypad digits and Backspace get through. Arrows, Delete,
-                // Tab and all other keys are swallowed while NumberOnly is true.
-                if ((e.Key >= Key.D0 && e.Key <= Key.D9) || (e.Key >= Key.NumPad0 && e.Key <= Key.NumPad9) || e.Key == Key.Back)
+                // Only top-row digits without Shift, keypad digits and Backspace get through. Arrows,
+                // Delete, Tab and all other keys are swallowed while NumberOnly is true.
+                if ((e.Key >= Key.D0 && e.Key <= Key.D9 && (Keyboard.Modifiers & ModifierKeys.Shift) == 0) || (e.Key >= Key.NumPad0 && e.Key <= Key.NumPad9) || e.Key == Key.Back)
                 {
                     e.Handled = false;
                 }

@@ -31,7 +31,7 @@ namespace GarraNor.CustomControl.Controls
         /// <summary>
         /// 和前面的字幕的距离
         /// </summary>
-        public static readonly DependencyProperty PrDistanceProperty;
+        public static readonly DependencyProperty PreDistanceProperty;
 
         /// <summary>
         /// 和后面的字幕的距离
@@ -65,7 +65,7 @@ namespace GarraNor.CustomControl.Controls
             MinMillisecondsProperty = DependencyProperty.Register("MinMilliseconds", typeof(long), typeof(TimeEditer),
                 new PropertyMetadata(0L));
 
-            PrDistanceProperty = DependencyProperty.Register("PrDistance", typeof(long), typeof(TimeEditer),
+            PreDistanceProperty = DependencyProperty.Register("PreDistance", typeof(long), typeof(TimeEditer),
                 new PropertyMetadata(0L));
 
             NextDistanceProperty = DependencyProperty.Register("NextDistance", typeof(long), typeof(TimeEditer),
@@ -124,8 +124,8 @@ namespace GarraNor.CustomControl.Controls
         /// </summary>
         public long PreDistance
         {
-            get { return (long)GetValue(PrDistanceProperty); }
-            set { SetValue(PrDistanceProperty, value); }
+            get { return (long)GetValue(PreDistanceProperty); }
+            set { SetValue(PreDistanceProperty, value); }
         }
 
         /// <summary>

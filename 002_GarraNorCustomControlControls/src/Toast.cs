@@ -66,7 +66,7 @@ namespace GarraNor.CustomControl.Controls
             // Waits for the fade-out to finish before the notice is removed.
             await Task.Delay(300);
 
-            contentPanel.Children.Remove(this);
+            (Parent as Panel)?.Children.Remove(this);
 
         }
 
