@@ -11,7 +11,7 @@ namespace GarraNor.CustomControl.Controls
         /// for Symbol's own default value.
         /// </summary>
         public static readonly DependencyProperty GlyphsProperty =
-            DependencyProperty.Register(nameof(Glyphs), typeof(string), typeof(IconFontToggleButton), new PropertyMetadata(char.ConvertFromUtf32(0xe60a)));
+            DependencyProperty.Register(nameof(Glyphs), typeof(string), typeof(IconFontToggleButton), new PropertyMetadata(Symbol.Hand.GetGlyphs()));
 
 
         /// <summary>
@@ -64,11 +64,11 @@ namespace GarraNor.CustomControl.Controls
         /// </summary>
         private static void OnSymbolChanged(DependencyObject d, DependencyPropertyChangedEventArgs e)
         {
-            if (d is IconFontToggleButton symbol)
+            if (d is IconFontToggleButton button)
             {
                 if (e.NewValue is Symbol icon)
                 {
-                    symbol.Glyphs = icon.GetGlyphs();
+                    button.Glyphs = icon.GetGlyphs();
                 }
             }
         }

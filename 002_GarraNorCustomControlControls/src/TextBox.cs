@@ -7,11 +7,11 @@ namespace GarraNor.CustomControl.Controls
         /// <summary>
         /// Placeholder accepts any object, not only text; no default or change callback is set.
         /// </summary>
-        public static readonly DependencyProperty PlaceholderProperty = DependencyProperty.Register("Placeholder", typeof(object), typeof(TextBox), new PropertyMetadata((PropertyChangedCallback)null));
+        public static readonly DependencyProperty PlaceholderProperty = DependencyProperty.Register("Placeholder", typeof(object), typeof(TextBox), new PropertyMetadata(null));
 
         public object Placeholder
         {
-            get { return (object)GetValue(PlaceholderProperty); }
+            get { return GetValue(PlaceholderProperty); }
             set { SetValue(PlaceholderProperty, value); }
         }
     }

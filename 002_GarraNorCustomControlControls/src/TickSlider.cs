@@ -19,12 +19,12 @@ namespace GarraNor.CustomControl.Controls
             // The template must contain a Grid named "ticksGrid".
             ticksGrid = this.GetTemplateChild("ticksGrid") as Grid;
 
-            this.Loaded -= SliderEx_Loaded;
-            this.Loaded += SliderEx_Loaded;
+            this.Loaded -= TickSlider_Loaded;
+            this.Loaded += TickSlider_Loaded;
             this.Focusable = false;
         }
 
-        private void SliderEx_Loaded(object sender, RoutedEventArgs e)
+        private void TickSlider_Loaded(object sender, RoutedEventArgs e)
         {
             // Drops the dots of an earlier load, so a slider loaded again has one dot per tick.
             ticksGrid?.Children.Clear();

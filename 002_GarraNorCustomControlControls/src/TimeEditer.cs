@@ -145,12 +145,12 @@ namespace GarraNor.CustomControl.Controls
             milliSecondInput = this.GetTemplateChild(Part_MilliSecond) as SingleTimeInput;
 
             // A carry from a lower unit adds one to the next higher unit.
-            milliSecondInput.OnCarry += MilliSecondInputInput_OnCarry;
+            milliSecondInput.OnCarry += MilliSecondInput_OnCarry;
             minuteInput.OnCarry += MinuteInput_OnCarry;
             secondInput.OnCarry += SecondInput_OnCarry;
 
             // Each check rebuilds the total with the proposed digit in place of its own field.
-            milliSecondInput.BeforeTextChanged += MilliisecondInput_BeforeTextChanged;
+            milliSecondInput.BeforeTextChanged += MilliSecondInput_BeforeTextChanged;
             minuteInput.BeforeTextChanged += MinuteInput_BeforeTextChanged;
             secondInput.BeforeTextChanged += SecondInput_BeforeTextChanged;
         }
@@ -166,8 +166,8 @@ namespace GarraNor.CustomControl.Controls
             {
                 // With Minute text "2", Second 5 and MilliSecond 300, the total is
                 // (2*60+5)*1000+300 = 125300. The arithmetic uses int.
-                var totalSecond = ((min * 60 + Second) * 1000 + MilliSecond);
-                return totalSecond < MinMilliseconds + PreDistance || totalSecond > MaxMilliseconds - NextDistance;
+                var totalMilliseconds = ((min * 60 + Second) * 1000 + MilliSecond);
+                return totalMilliseconds < MinMilliseconds + PreDistance || totalMilliseconds > MaxMilliseconds - NextDistance;
             }
 
             // Text that does not parse, such as an empty field, is reported the same way as an
@@ -181,23 +181,23 @@ namespace GarraNor.CustomControl.Controls
 
             if (int.TryParse(newValue, out second))
             {
-                var totalSecond = ((Minute * 60 + second) * 1000 + MilliSecond);
-                return totalSecond < MinMilliseconds + PreDistance || totalSecond > MaxMilliseconds - NextDistance;
+                var totalMilliseconds = ((Minute * 60 + second) * 1000 + MilliSecond);
+                return totalMilliseconds < MinMilliseconds + PreDistance || totalMilliseconds > MaxMilliseconds - NextDistance;
             }
 
             return true;
         }
 
-        private bool MilliisecondInput_BeforeTextChanged(string newValue)
+        private bool MilliSecondInput_BeforeTextChanged(string newValue)
         {
-            int ml;
+            int milliSecond;
 
-            if (int.TryParse(newValue, out ml))
+            if (int.TryParse(newValue, out milliSecond))
             {
                 // Only the millisecond digit changes here, while the minutes and seconds come from
                 // the current properties.
-                var totalSecond = ((Minute * 60 + Second) * 1000 + ml);
-                return totalSecond < MinMilliseconds + PreDistance || totalSecond > MaxMilliseconds - NextDistance;
+                var totalMilliseconds = ((Minute * 60 + Second) * 1000 + milliSecond);
+                return totalMilliseconds < MinMilliseconds + PreDistance || totalMilliseconds > MaxMilliseconds - NextDistance;
             }
 
             return true;
@@ -215,7 +215,7 @@ namespace GarraNor.CustomControl.Controls
         {
         }
 
-        private void MilliSecondInputInput_OnCarry()
+        private void MilliSecondInput_OnCarry()
         {
             Second++;
         }

@@ -75,7 +75,7 @@ namespace GarraNor.CustomControl.Controls
 
         public static void SetToastParent(DependencyObject element, bool value)
         {
-            element.SetValue(ToastParentProperty, System.Convert.ToBoolean(value));
+            element.SetValue(ToastParentProperty, value);
         }
 
         public static bool GetToastParent(DependencyObject element)
@@ -109,14 +109,14 @@ namespace GarraNor.CustomControl.Controls
         }
 
         /// <summary>
-        /// millionSeconds is the display time in milliseconds. A panel must already be marked with
+        /// milliseconds is the display time. A panel must already be marked with
         /// ToastParent=true, or the add fails.
         /// </summary>
-        public static void Show(string content, int millionSeconds)
+        public static void Show(string content, int milliseconds)
         {
             var growl = new Toast()
             {
-                interval = millionSeconds,
+                interval = milliseconds,
                 Title = content
             };
             InitialUI(growl);
