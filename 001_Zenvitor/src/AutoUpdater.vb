@@ -108,8 +108,8 @@ Public Class AutoUpdater
                         lblDownloading.Top = picImage.Top + (picImage.Height - lblDownloading.Height) / 2
                         progressbarDownloading.Top = picImage.Bottom + 10
 
-                        Dim width1 As Integer = TextRenderer.MeasureText("111.11 MB / 241.31 MB (10.22%)", lblDownloading.Font).Width
-                        Dim formWidth As Integer = Math.Max(lblDownloading.Right + 250, lblDownloading.Left + width1 + buttonCancel.Width + 250)
+                        Dim statusTextWidth As Integer = TextRenderer.MeasureText("111.11 MB / 241.31 MB (10.22%)", lblDownloading.Font).Width
+                        Dim formWidth As Integer = Math.Max(lblDownloading.Right + 250, lblDownloading.Left + statusTextWidth + buttonCancel.Width + 250)
 
                         buttonCancel.Location = New Point(ClientSize.Width - buttonCancel.Width - 20, ClientSize.Height - buttonCancel.Height - 10)
                         progressbarDownloading.Width = buttonCancel.Right - progressbarDownloading.Left
@@ -418,21 +418,21 @@ Public Class AutoUpdater
 
     Private Sub ExecFullUpdate()
         Try
-            Dim pStartinfo As New Process
+            Dim installer As New Process
             'Full Update: Call exe
-            pStartinfo.StartInfo.FileName = m_UpdateInfo.DownloadedFile
+            installer.StartInfo.FileName = m_UpdateInfo.DownloadedFile
             If m_UpdateInfo.InstallType = "silent" OrElse m_UpdateInfo.InstallType = "verysilent" Then
-                pStartinfo.StartInfo.Arguments = "/" & m_UpdateInfo.InstallType.ToUpper
+                installer.StartInfo.Arguments = "/" & m_UpdateInfo.InstallType.ToUpper
             End If
-            Logger.Instance.Info($"Call: {pStartinfo.StartInfo.FileName} {pStartinfo.StartInfo.Arguments}")
-            pStartinfo.Start()
-            pStartinfo.WaitForExit()
-            Logger.Instance.Info($"Call exit code: {pStartinfo.ExitCode}")
-            If pStartinfo.ExitCode <> 0 Then
-                MsgBox($"A fatal error (code: {pStartinfo.ExitCode}) occurred during the actual installation process. {vbCrLf}Try to manually install this update.", MsgBoxStyle.Critical, Lang.GetLang("SoftwareUpdate"))
-                pStartinfo.StartInfo.Arguments = Nothing
-                pStartinfo.Start()
-                pStartinfo.WaitForExit()
+            Logger.Instance.Info($"Call: {installer.StartInfo.FileName} {installer.StartInfo.Arguments}")
+            installer.Start()
+            installer.WaitForExit()
+            Logger.Instance.Info($"Call exit code: {installer.ExitCode}")
+            If installer.ExitCode <> 0 Then
+                MsgBox($"A fatal error (code: {installer.ExitCode}) occurred during the actual installation process. {vbCrLf}Try to manually install this update.", MsgBoxStyle.Critical, Lang.GetLang("SoftwareUpdate"))
+                installer.StartInfo.Arguments = Nothing
+                installer.Start()
+                installer.WaitForExit()
                 'Start App
                 Process.Start(m_UpdateInfo.ExecutablePath, $"/fromversion={m_UpdateInfo.InstalledVersion}") 'Version
                 End

@@ -38,7 +38,7 @@ Friend Class ResMgr
                     dpiX = User32.GetDeviceCaps(desktop, User32.LOGPIXELSX)
                     dpiY = User32.GetDeviceCaps(desktop, User32.LOGPIXELSY)
                     ' True only at 200% scaling or more, e.g. 192 dpi. 144 dpi (150%) stays False.
-                    m_Scaled = (((dpiX / 96.0F) >= 2.0F))
+                    m_Scaled = dpiX / 96.0F >= 2.0F
                 Finally
                     User32.ReleaseDC(System.IntPtr.Zero, desktop)
                 End Try

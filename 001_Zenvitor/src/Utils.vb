@@ -162,9 +162,9 @@ Friend Class Utils
             VolumeName = New String(CType(vbNullChar, Char), 255)
 
             ' Root of the system folder's drive, e.g. "C:\".
-            Dim rett As String = Directory.GetDirectoryRoot(System.Environment.GetFolderPath(Environment.SpecialFolder.System))
+            Dim systemRoot As String = Directory.GetDirectoryRoot(System.Environment.GetFolderPath(Environment.SpecialFolder.System))
             ' windows drive
-            GetVolumeInformation(rett, LabName, 256, SerialNum, Maxcl, FSFlags, VolumeName, 256)
+            GetVolumeInformation(systemRoot, LabName, 256, SerialNum, Maxcl, FSFlags, VolumeName, 256)
             sn = CStr(SerialNum)
 
             Dim VolNameBuf As New StringBuilder(1024)
@@ -177,7 +177,7 @@ Friend Class Utils
                 Dim iSerialNumber As Integer = 0
                 ' Second read of the same serial: it is rendered in hex here, where the first read
                 ' was rendered in decimal.
-                Call GetVolumeInformation(rett, VolNameBuf, iCapacity, iSerialNumber, MaxFileNameLen, FileSystemFlags, FSNameBuf, iCapacity)
+                Call GetVolumeInformation(systemRoot, VolNameBuf, iCapacity, iSerialNumber, MaxFileNameLen, FileSystemFlags, FSNameBuf, iCapacity)
                 Dim iSN As String = Convert.ToString(iSerialNumber, 16)
                 Dim SNnum As String = ""
                 For i As Integer = 0 To iSN.Length - 1
